@@ -11,6 +11,7 @@ Module Module1
     Public Declare Function WritePrivateProfileString Lib "KERNEL32.DLL" Alias "WritePrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     Public Declare Function GetPrivateProfileString Lib "KERNEL32.DLL" Alias "GetPrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefValue As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Public Declare Function GetProfileInt Lib "kernel32.dll" Alias "GetProfileIntA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal nDefault As Long) As Long
+    Public Declare Function GetPrivateProfileInt Lib "kernel32.dll" Alias "GetPrivateProfileIntA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal nDefault As Integer, ByVal lpFileName As String) As Integer
     Public Declare Function IsUserAnAdmin Lib "shell32.dll" () As Boolean
     Private Const SectName As String = "Rd1Setup"
     Private Const keyServerName As String = "ServerName"
@@ -141,6 +142,7 @@ Module Module1
                     "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End
             End If
+            EditConfig()
         End If
         strActiveX = StrConv(strActiveX, VbStrConv.ProperCase)
         strSsl = StrConv(strSsl, VbStrConv.ProperCase)
@@ -681,8 +683,8 @@ Module Module1
         Dim strIniFileName As String = ""
         Dim strIniSectionName As String = "General"
         Dim strIniKeyName As String = "StartWithLastProfile"
-        Dim intDefaultProfile As Long = GetProfileInt(strIniSectionName, strIniKeyName, -1)
         strIniFileName = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mozilla\Firefox\profiles.ini"
+        Dim intDefaultProfile As Long = GetPrivateProfileInt(strIniSectionName, strIniKeyName, -1, strIniFileName)
         EditConfig = -1
         If intDefaultProfile >= 0 Then
             For a = 1 To intDefaultProfile
@@ -706,7 +708,7 @@ Module Module1
                             swConfig.WriteLine(strConfigRead)
                         Else
                             blnBeFirstConfigTime = False
-                            Dim strReadments As String = Left(strConfigRead, strConfigRead.Length - 2)
+                            Dim strReadments As String = Left(strConfigRead, strConfigRead.Length - 3)
                             If UCase(strSsl) = "TRUE" Then
                                 strReadments = strReadments & " https://" & strServerName
                             Else

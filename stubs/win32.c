@@ -1,5 +1,5 @@
 /* Stand-in for the Windows DLL functions RD1SETUP calls: kernel32's
-   GetPrivateProfileStringA (INI files) and
+   GetPrivateProfileStringA and GetPrivateProfileIntA (INI files) and
    shell32's IsUserAnAdmin (administrator here means root).
    Built as libshell32.so beside the program; Mono sends kernel32.dll calls to
    the process's global symbols, which this library joins once it is loaded. */
@@ -78,4 +78,12 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
     if (!read_value(section, key, fileName, returned, (size_t)size))
         snprintf(returned, (size_t)size, "%s", defaultValue ? defaultValue : "");
     return (int)strlen(returned);
+}
+
+int GetPrivateProfileIntA(const char *section, const char *key, int defaultValue, const char *fileName)
+{
+    char value[64];
+    if (!read_value(section, key, fileName, value, sizeof value))
+        return defaultValue;
+    return atoi(value);
 }

@@ -103,6 +103,30 @@ Public Class SetupTests
     End Sub
 
     <Fact>
+    Sub Job8_Firefox_shortcut_and_the_server_in_the_profile_IE_Tab_filter_list()
+        Dim firefox = Directory.CreateDirectory(Path.Combine(Home, "Mozilla Firefox")).FullName
+        Dim prefs = Path.Combine(Directory.CreateDirectory(Path.Combine(Home, ".config/Mozilla/Firefox/Profiles/t.default")).FullName, "prefs.js")
+        File.WriteAllText(Path.Combine(Home, ".config/Mozilla/Firefox/profiles.ini"),
+                          "[General]" & vbLf & "StartWithLastProfile=1" & vbLf & "[Profile0]" & vbLf & "Path=Profiles/t.default" & vbLf)
+        File.WriteAllText(prefs, "user_pref(""browser.startup.page"", 1);" & vbLf)
+        Assert.Empty(Run(DefinitionFile("useFireFox=yes", "FireFox=" & firefox, "SSL=True")).Boxes)
+        Assert.Equal({"user_pref(""browser.startup.page"", 1);",
+                      "user_pref(""extensions.ietab.filterlist"","" /^file:\\/\\/\\/.*\\.(mht|mhtml)$/ http://*update.microsoft.com/* https://rd1.example.test:8080/*"");"},
+                     File.ReadAllLines(prefs))
+        Assert.Contains("TargetPath=" & firefox & "\Firefox.exe", File.ReadAllLines(InstallDir & "/RD1.lnk"))
+
+        File.WriteAllText(prefs, "user_pref(""extensions.ietab.filterlist"", ""http://a.test/*"");" & vbLf)
+        Run(DefinitionFile("useFireFox=YES", "FireFox=" & firefox))
+        Assert.Equal({"user_pref(""extensions.ietab.filterlist"", ""http://a.test/* http://rd1.example.test:8080/*"");"}, File.ReadAllLines(prefs))
+    End Sub
+
+    <Fact>
+    Sub Job8_Firefox_folder_that_does_not_exist_shows_error_and_ends()
+        Assert.Equal({"エラー"}, Run(DefinitionFile("useFireFox=YES", "FireFox=" & Path.Combine(Home, "none"))).Boxes)
+        Assert.False(Directory.Exists(InstallDir))
+    End Sub
+
+    <Fact>
     Sub Job9_trace_prints_timestamped_steps_only_when_asked()
         Dim output = Run(DefinitionFile("Trace=yes")).Output
         Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3} Convert The VBA root certificate\.", output)
