@@ -58,9 +58,10 @@ Public MustInherit Class Machine
                 psi.ArgumentList.Add(a)
             Next
             Dim auth = Environment.GetEnvironmentVariable("XAUTHORITY")
-            If auth IsNot Nothing Then
-                File.Copy(auth, Path.Combine(Home, ".Xauthority"))
+            If auth IsNot Nothing Then ' the display's key, readable by that user
                 psi.Environment("XAUTHORITY") = Path.Combine(Home, ".Xauthority")
+                File.Copy(auth, psi.Environment("XAUTHORITY"))
+                File.SetUnixFileMode(psi.Environment("XAUTHORITY"), CType(&H1A4, UnixFileMode))
             End If
             File.SetUnixFileMode(Home, CType(&H1FF, UnixFileMode))
             Directory.CreateDirectory(Path.GetDirectoryName(HostsFile))
@@ -76,7 +77,10 @@ Public MustInherit Class Machine
             Dim output = proc.StandardOutput.ReadToEndAsync()
             Dim deadline = DateTime.Now.AddSeconds(60)
             While Not proc.WaitForExit(300)
-                Assert.True(DateTime.Now < deadline, "the program did not end")
+                If DateTime.Now > deadline Then
+                    proc.Kill(True)
+                    Assert.Fail("the program did not end")
+                End If
                 For Each id In Xdotool("search", "--name", "").Split(ChrW(10), StringSplitOptions.RemoveEmptyEntries)
                     Dim title = Xdotool("getwindowname", id).TrimEnd(ChrW(10))
                     If title <> "" AndAlso title <> "mono" AndAlso title <> "OK" AndAlso seen.Add(id) Then
