@@ -1,6 +1,3 @@
-Imports System.Diagnostics
-Imports System.Reflection
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' What the tests share with the machine: the hosts file, the install folder and the
