@@ -10,7 +10,7 @@ Module Module1
     Private Const iniFileName As String = "\RD1INIFILE\RD1.ini"
     Public Declare Function WritePrivateProfileString Lib "KERNEL32.DLL" Alias "WritePrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     Public Declare Function GetPrivateProfileString Lib "KERNEL32.DLL" Alias "GetPrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefValue As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-    Public Declare Function GetProfileInt Lib "kernel32.dll" Alias "GetProfileIntA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal nDefault As Long) As Long
+    Public Declare Function GetProfileInt Lib "kernel32.dll" Alias "GetProfileIntA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal nDefault As Integer) As Integer
     Public Declare Function GetPrivateProfileInt Lib "kernel32.dll" Alias "GetPrivateProfileIntA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal nDefault As Integer, ByVal lpFileName As String) As Integer
     Public Declare Function IsUserAnAdmin Lib "shell32.dll" () As Boolean
     Private Const SectName As String = "Rd1Setup"
@@ -606,7 +606,7 @@ Module Module1
             Dim convHosts As String = ""
             Try
                 For i = 0 To strHostTemp.Length - 1
-                    If strHostTemp(i).Contains(strServerName) And Not Left(strHostTemp(i), 1) = "#" Then
+                    If Array.IndexOf(strHostTemp(i).Split(" "c, ControlChars.Tab), strServerName) >= 0 And Not Left(strHostTemp(i), 1) = "#" Then
                         convHosts = convHosts & "#"
                     End If
                     convHosts = convHosts & strHostTemp(i) & vbCrLf
@@ -690,6 +690,7 @@ Module Module1
             For a = 1 To intDefaultProfile
                 strIniSectionName = "Profile" & a - 1
                 strIniKeyName = "Path"
+                strIniString = Space(8192)
                 GetPrivateProfileString(strIniSectionName, strIniKeyName, "", strIniString, strIniString.Length, strIniFileName)
                 strIniString = strIniString.Replace("/", "\")
                 strIniString = Left(strIniString, InStr(1, strIniString, Chr(0)) - 1)
@@ -742,6 +743,7 @@ Module Module1
                     swConfig.Write(srConfig.ReadToEnd())
                     srConfig.Close()
                     swConfig.Close()
+                    File.Delete(strFileConfigTemp)
                     EditConfig = 0
                     Exit Function
                 End If
