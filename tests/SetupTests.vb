@@ -1,4 +1,4 @@
-' One test a job of shared/PLAN.md, each starting RD1SETUP through the Windows stand-in host.
+' Tests of RD1SETUP, each starting it through the Windows stand-in host.
 Public Class SetupTests
     Inherits Machine
 
@@ -7,32 +7,32 @@ Public Class SetupTests
     Const Ocx As String = InstallDir & "/rd1Control.ocx"
 
     <Fact>
-    Sub Job1_on_another_platform_than_Windows_NT_shows_unsupported_OS_and_ends()
+    Sub On_another_platform_than_Windows_NT_shows_unsupported_OS_and_ends()
         Assert.Equal({"RD1SETUP"}, Run(plain:=True).Boxes)
         Assert.False(Directory.Exists(InstallDir))
     End Sub
 
     <Fact>
-    Sub Job1_without_administrator_rights_shows_rights_error_and_ends()
+    Sub Without_administrator_rights_shows_rights_error_and_ends()
         Assert.Equal({"権限エラー "}, Run(DefinitionFile(), asUser:="65534").Boxes)
         Assert.False(Directory.Exists(InstallDir))
     End Sub
 
     <Fact>
-    Sub Job2_without_argument_reads_RD1INIFILE_beside_the_program()
+    Sub Without_argument_reads_RD1INIFILE_beside_the_program()
         Assert.Empty(Run().Boxes)
         Assert.EndsWith("127.0.0.1" & vbTab & "rd1.example.test" & vbCrLf & vbLf, File.ReadAllText(HostsFile))
     End Sub
 
     <Fact>
-    Sub Job2_required_key_left_empty_shows_input_error_and_installs_nothing()
+    Sub Required_key_left_empty_shows_input_error_and_installs_nothing()
         Assert.Equal({"エラー"}, Run(DefinitionFile("ServerName=")).Boxes)
         Assert.False(Directory.Exists(InstallDir))
         Assert.Empty(StoreFiles("TrustedPublisher"))
     End Sub
 
     <Fact>
-    Sub Job3_certificates_go_to_the_machine_stores_and_DerData_to_Root()
+    Sub Certificates_go_to_the_machine_stores_and_DerData_to_Root()
         Dim testCert = File.ReadAllBytes("RD1Test.cer")
         Assert.Empty(Run(DefinitionFile()).Boxes)
         Dim publisher = StoreFiles("TrustedPublisher")
@@ -49,14 +49,14 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job3_CertData_that_does_not_decrypt_shows_error_and_ends()
+    Sub CertData_that_does_not_decrypt_shows_error_and_ends()
         Assert.Equal({"エラー"}, Run(DefinitionFile("CertData=" & Convert.ToBase64String(New Byte(31) {}))).Boxes)
         Assert.Empty(StoreFiles("TrustedPublisher"))
         Assert.False(Directory.Exists(InstallDir))
     End Sub
 
     <Fact>
-    Sub Job4_server_is_trusted_and_zone_flag_0x4_follows_SSL()
+    Sub Server_is_trusted_and_zone_flag_0x4_follows_SSL()
         Dim zones = Path.Combine(Home, ".mono/registry/CurrentUser", ZonesKey)
         Directory.CreateDirectory(zones)
         File.WriteAllText(Path.Combine(zones, "values.xml"), "<values><value name=""Flags"" type=""int"">67</value></values>")
@@ -68,7 +68,7 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job5_hosts_lines_naming_the_server_are_commented_out_and_the_server_appended()
+    Sub Hosts_lines_naming_the_server_are_commented_out_and_the_server_appended()
         Dim before = "127.0.0.1 localhost" & vbCrLf & "127.0.0.2 rd1.example.test" & vbCrLf & "#127.0.0.3 rd1.example.test" & vbCrLf
         Directory.CreateDirectory(Path.GetDirectoryName(HostsFile))
         File.WriteAllText(HostsFile, before)
@@ -79,7 +79,7 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job6_ActiveX_module_is_copied_and_registered_only_when_asked()
+    Sub ActiveX_module_is_copied_and_registered_only_when_asked()
         Run(DefinitionFile("ActiveX=False"))
         Assert.False(File.Exists(Ocx))
         Assert.False(File.Exists(Path.Combine(Home, ".regsvr32")))
@@ -89,7 +89,7 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job7_icon_is_copied_and_the_shortcut_opens_the_server()
+    Sub Icon_is_copied_and_the_shortcut_opens_the_server()
         Run(DefinitionFile("SSL=True", "ServerPort=8443", "ICON=RD1 Web", "PublicId=user1", "PublicPassword=pw1"))
         Assert.True(File.Exists(InstallDir & "/RD1.ico"))
         Dim lnk = File.ReadAllLines(InstallDir & "/RD1 Web.lnk")
@@ -103,7 +103,7 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job8_Firefox_shortcut_and_the_server_in_the_profile_IE_Tab_filter_list()
+    Sub Firefox_shortcut_and_the_server_in_the_profile_IE_Tab_filter_list()
         Dim firefox = Directory.CreateDirectory(Path.Combine(Home, "Mozilla Firefox")).FullName
         Dim prefs = Path.Combine(Directory.CreateDirectory(Path.Combine(Home, ".config/Mozilla/Firefox/Profiles/t.default")).FullName, "prefs.js")
         File.WriteAllText(Path.Combine(Home, ".config/Mozilla/Firefox/profiles.ini"),
@@ -121,13 +121,13 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Sub Job8_Firefox_folder_that_does_not_exist_shows_error_and_ends()
+    Sub Firefox_folder_that_does_not_exist_shows_error_and_ends()
         Assert.Equal({"エラー"}, Run(DefinitionFile("useFireFox=YES", "FireFox=" & Path.Combine(Home, "none"))).Boxes)
         Assert.False(Directory.Exists(InstallDir))
     End Sub
 
     <Fact>
-    Sub Job9_trace_prints_timestamped_steps_only_when_asked()
+    Sub Trace_prints_timestamped_steps_only_when_asked()
         Dim output = Run(DefinitionFile("Trace=yes")).Output
         Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3} Convert The VBA root certificate\.", output)
         Assert.Contains(" Catalogued OCX file.", output)
