@@ -43,7 +43,7 @@ Module Module1
     Private strDerOrgName As String = ""
     Private strDerData As String = ""
     Private strTrace As String = ""
-    Private lblOutFolder As String = ""
+    Private strInstallFolder As String = ""
     Sub Main(ByVal args As String())
         Dim strOutFolder As Object = System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\..\.."
         Dim fi As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(strOutFolder)
@@ -126,16 +126,16 @@ Module Module1
             End
         End If
 
-        Dim strProfileIni As String = ""
+        Dim strFireFoxFolder As String = ""
         Dim strUseFireFox As String = ""
 
         strUseFireFox = getIni("useFireFox")
         If UCase(strUseFireFox) = "YES" Then
-            strProfileIni = getIni("FireFox")
-            If strProfileIni = "" Then
-                strProfileIni = "C:\Program Files\Mozilla Firefox"
+            strFireFoxFolder = getIni("FireFox")
+            If strFireFoxFolder = "" Then
+                strFireFoxFolder = "C:\Program Files\Mozilla Firefox"
             End If
-            If Not System.IO.Directory.Exists(strProfileIni) Then
+            If Not System.IO.Directory.Exists(strFireFoxFolder) Then
                 Dim strErrMsg As String = _
                     "FireFoxがインストールされていないか指定パスが違います。"
                 MessageBox.Show(strErrMsg, _
@@ -147,17 +147,17 @@ Module Module1
         strActiveX = StrConv(strActiveX, VbStrConv.ProperCase)
         strSsl = StrConv(strSsl, VbStrConv.ProperCase)
         strTrace = StrConv(strTrace, VbStrConv.ProperCase)
-        lblOutFolder = My.Computer.FileSystem.SpecialDirectories.ProgramFiles & _
+        strInstallFolder = My.Computer.FileSystem.SpecialDirectories.ProgramFiles & _
             "\selnovio\RD1"
 
         Dim bytRD1VBA As Byte()
         Dim strOrgName As String = ""
         Dim strRet As String = ""
         Dim file64 As Byte()
-        Dim MsBrootCertifyRD1 As Byte() = New Byte() {}
+        Dim bytVBARootCert As Byte() = New Byte() {}
         Try
             Trace("Convert The VBA root certificate.")
-            MsBrootCertifyRD1 = Convert.FromBase64String(strVBARootCert)
+            bytVBARootCert = Convert.FromBase64String(strVBARootCert)
             Trace("Converted The VBA root certificate")
         Catch ex As Exception
             Trace("Detected an Exception in the conversion process")
@@ -167,10 +167,10 @@ Module Module1
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End Try
-        Dim TsRD1 As Byte() = New Byte() {}
+        Dim bytVBARD1Cert As Byte() = New Byte() {}
         Try
             Trace("Convert The Trusted authority certificate.")
-            TsRD1 = Convert.FromBase64String(strVBARD1Cert)
+            bytVBARD1Cert = Convert.FromBase64String(strVBARD1Cert)
             Trace("Converted The Trusted authority certificate.")
         Catch ex As Exception
             Trace("Detected an Exception in the conversion process")
@@ -180,10 +180,10 @@ Module Module1
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End Try
-        Dim MsBrootCertifyVBA As Byte() = New Byte() {}
+        Dim bytVBACert As Byte() = New Byte() {}
         Try
             Trace("Convert The VBA certificate.")
-            MsBrootCertifyVBA = DecryptString(strCertData)
+            bytVBACert = DecryptString(strCertData)
             Trace("Converted The VBA certificate.")
         Catch ex As Exception
             Trace("Detected an Exception in the conversion process")
@@ -196,7 +196,7 @@ Module Module1
 
         Try
             Trace("Make The Install folder.")
-            System.IO.Directory.CreateDirectory(lblOutFolder)
+            System.IO.Directory.CreateDirectory(strInstallFolder)
             Trace("Made The Install folder.")
         Catch ex As Exception
             Trace("Detected an Exception in making folder process")
@@ -207,14 +207,14 @@ Module Module1
             End
         End Try
 
-        Dim errOutFile As String = lblOutFolder & "\" & "RD1RootVBA.cer"
+        Dim strCertFile As String = strInstallFolder & "\" & "RD1RootVBA.cer"
         Try
             Trace("Make VBA root certificate.")
-            Dim php As New IO.FileStream( _
-                errOutFile, IO.FileMode.Create, IO.FileAccess.Write)
-            php.Write(MsBrootCertifyRD1, 0, MsBrootCertifyRD1.Length)
-            php.Close()
-            php.Dispose()
+            Dim fsCert As New IO.FileStream( _
+                strCertFile, IO.FileMode.Create, IO.FileAccess.Write)
+            fsCert.Write(bytVBARootCert, 0, bytVBARootCert.Length)
+            fsCert.Close()
+            fsCert.Dispose()
             Trace("Made VBA root certificate.")
         Catch ex As Exception
             Trace("Detected an Exception in making VBA root certificate process")
@@ -226,21 +226,21 @@ Module Module1
         End Try
         Dim strRet04 As String = ""
         Try
-            Dim paramFileName As String = errOutFile
+            Dim paramFileName As String = strCertFile
             Trace("Install VBA root certificate.")
             Dim errFinc As String = " (Ph1)"
-            Dim recv As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.Root, _
                 System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
             store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
             errFinc = " (Ph3)"
-            store.Add(recv)
+            store.Add(cert)
             errFinc = " (Ph4)"
             store.Close()
             store = Nothing
-            recv = Nothing
+            cert = Nothing
             paramFileName = Nothing
             Trace("Installed VBA root certificate.")
         Catch ex As Exception
@@ -252,7 +252,7 @@ Module Module1
             End
         End Try
         Try
-            My.Computer.FileSystem.DeleteFile(errOutFile)
+            My.Computer.FileSystem.DeleteFile(strCertFile)
         Catch ex As Exception
             Dim errMsg As String = _
                 "RD1提供物ではありません。(5)" & vbCrLf & ex.Message
@@ -260,13 +260,13 @@ Module Module1
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End Try
-        errOutFile = lblOutFolder & "\" & "RD1VBA.cer"
+        strCertFile = strInstallFolder & "\" & "RD1VBA.cer"
         Try
-            Dim php1 As New IO.FileStream( _
-                errOutFile, IO.FileMode.Create, IO.FileAccess.Write)
-            php1.Write(TsRD1, 0, TsRD1.Length)
-            php1.Close()
-            php1.Dispose()
+            Dim fsCert As New IO.FileStream( _
+                strCertFile, IO.FileMode.Create, IO.FileAccess.Write)
+            fsCert.Write(bytVBARD1Cert, 0, bytVBARD1Cert.Length)
+            fsCert.Close()
+            fsCert.Dispose()
         Catch ex As Exception
             Dim errMsg As String = _
                 "RD1提供物ではありません。(6)" & vbCrLf & ex.Message
@@ -277,9 +277,9 @@ Module Module1
 
         strRet04 = ""
         Try
-            Dim paramFileName As String = errOutFile
+            Dim paramFileName As String = strCertFile
             Dim errFinc As String = " (Ph1)"
-            Dim recv As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -287,11 +287,11 @@ Module Module1
             errFinc = " (Ph3)"
             store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
             errFinc = " (Ph4)"
-            store.Add(recv)
+            store.Add(cert)
             errFinc = " (Ph5)"
             store.Close()
             store = Nothing
-            recv = Nothing
+            cert = Nothing
             paramFileName = Nothing
         Catch ex As Exception
             Dim errMsg As String = _
@@ -301,7 +301,7 @@ Module Module1
             End
         End Try
         Try
-            My.Computer.FileSystem.DeleteFile(errOutFile)
+            My.Computer.FileSystem.DeleteFile(strCertFile)
         Catch ex As Exception
             Dim errMsg As String = _
                 "RD1提供物ではありません。(8)" & vbCrLf & ex.Message
@@ -311,13 +311,13 @@ Module Module1
 
         Dim strSpCertFile() = Split(strCertOrgName, "\")
         Dim intSpCertFileC As Long = strSpCertFile.Length
-        errOutFile = lblOutFolder & "\" & strSpCertFile(intSpCertFileC - 1)
+        strCertFile = strInstallFolder & "\" & strSpCertFile(intSpCertFileC - 1)
         Try
-            Dim php2 As New IO.FileStream( _
-                errOutFile, IO.FileMode.Create, IO.FileAccess.Write)
-            php2.Write(MsBrootCertifyVBA, 0, MsBrootCertifyVBA.Length)
-            php2.Close()
-            php2.Dispose()
+            Dim fsCert As New IO.FileStream( _
+                strCertFile, IO.FileMode.Create, IO.FileAccess.Write)
+            fsCert.Write(bytVBACert, 0, bytVBACert.Length)
+            fsCert.Close()
+            fsCert.Dispose()
         Catch ex As Exception
             Dim errMsg As String = _
                 "EXCELマクロ証明書が作成できませんでした。" & vbCrLf & ex.Message
@@ -328,9 +328,9 @@ Module Module1
 
         strRet04 = ""
         Try
-            Dim paramFileName As String = errOutFile
+            Dim paramFileName As String = strCertFile
             Dim errFinc As String = " (Ph1)"
-            Dim recv As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -338,11 +338,11 @@ Module Module1
             errFinc = " (Ph3)"
             store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
             errFinc = " (Ph4)"
-            store.Add(recv)
+            store.Add(cert)
             errFinc = " (Ph5)"
             store.Close()
             store = Nothing
-            recv = Nothing
+            cert = Nothing
             paramFileName = Nothing
         Catch ex As Exception
             Dim errMsg As String = _
@@ -352,7 +352,7 @@ Module Module1
             End
         End Try
         Try
-            My.Computer.FileSystem.DeleteFile(errOutFile)
+            My.Computer.FileSystem.DeleteFile(strCertFile)
         Catch ex As Exception
             Dim errMsg As String = _
                 "EXCELマクロ証明書登録中にエラーが発生しました。" & vbCrLf & ex.Message
@@ -362,9 +362,9 @@ Module Module1
         End Try
 
         If strDerData <> "" Then
-            Dim MsBrootCertifySsl As Byte() = New Byte() {}
+            Dim bytSslCert As Byte() = New Byte() {}
             Try
-                MsBrootCertifySsl = DecryptString(strDerData)
+                bytSslCert = DecryptString(strDerData)
             Catch ex As Exception
                 Dim errMsg As String = _
                     "SSL証明書取込みができませんでした。(2)" & vbCrLf & ex.Message
@@ -375,13 +375,13 @@ Module Module1
 
             strSpCertFile = Split(strCertOrgName, "\")
             intSpCertFileC = strSpCertFile.Length
-            Dim errOutFile1 As String = lblOutFolder & "\" & strSpCertFile(intSpCertFileC - 1)
+            Dim strSslCertFile As String = strInstallFolder & "\" & strSpCertFile(intSpCertFileC - 1)
 
             Try
-                Dim php2 As New IO.FileStream(errOutFile1, IO.FileMode.Create, IO.FileAccess.Write)
-                php2.Write(MsBrootCertifySsl, 0, MsBrootCertifySsl.Length)
-                php2.Close()
-                php2.Dispose()
+                Dim fsCert As New IO.FileStream(strSslCertFile, IO.FileMode.Create, IO.FileAccess.Write)
+                fsCert.Write(bytSslCert, 0, bytSslCert.Length)
+                fsCert.Close()
+                fsCert.Dispose()
             Catch ex As Exception
                 Dim errMsg As String = "SSL証明書が作成できませんでした。" & vbCrLf & ex.Message
                 MessageBox.Show(errMsg, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -390,9 +390,9 @@ Module Module1
 
             strRet04 = ""
             Try
-                Dim paramFileName As String = errOutFile1
+                Dim paramFileName As String = strSslCertFile
                 Dim errFinc As String = " (Ph1)"
-                Dim recv As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+                Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
                 errFinc = " (Ph2)"
                 Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                     System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -403,11 +403,11 @@ Module Module1
                     System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
                 store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
                 errFinc = " (Ph4)"
-                store.Add(recv)
+                store.Add(cert)
                 errFinc = " (Ph5)"
                 store.Close()
                 store = Nothing
-                recv = Nothing
+                cert = Nothing
                 paramFileName = Nothing
             Catch ex As Exception
                 Dim errMsg As String = "SSL証明書が登録できませんでした。" & vbCrLf & ex.Message
@@ -415,7 +415,7 @@ Module Module1
                 End
             End Try
             Try
-                My.Computer.FileSystem.DeleteFile(errOutFile1)
+                My.Computer.FileSystem.DeleteFile(strSslCertFile)
             Catch ex As Exception
                 Dim errMsg As String = "SSL証明書登録中にエラーが発生しました。" & vbCrLf & _
                     ex.Message
@@ -461,10 +461,10 @@ Module Module1
         If strActiveX = "True" Then
             Try
                 Dim AppFolder As String = System.Windows.Forms.Application.StartupPath
-                System.IO.File.Copy(AppFolder & "\RD1INIFILE\rd1Control.ocx", lblOutFolder & "\rd1Control.ocx", True)
+                System.IO.File.Copy(AppFolder & "\RD1INIFILE\rd1Control.ocx", strInstallFolder & "\rd1Control.ocx", True)
                 Trace("Copied OCX file.")
                 Try
-                    Dim proc As Process = Process.Start("Regsvr32.exe", "/s """ & lblOutFolder & "\rd1Control.ocx""")
+                    Dim proc As Process = Process.Start("Regsvr32.exe", "/s """ & strInstallFolder & "\rd1Control.ocx""")
                     Dim procId As Integer = proc.Id
                     proc.WaitForExit()
                     Dim procResult As Integer = -1
@@ -487,7 +487,7 @@ Module Module1
         End If
 
         Dim iconFile As String = System.Windows.Forms.Application.StartupPath & "\RD1INIFILE\RD1.ico"
-        Dim iconDist As String = lblOutFolder & "\RD1.ico"
+        Dim iconDist As String = strInstallFolder & "\RD1.ico"
 
         Try
             File.Copy(iconFile, iconDist, True)
@@ -523,22 +523,22 @@ Module Module1
                 Dim ws As Object
                 Dim strTarget As Object = """" & strHttp & """"
                 ws = CreateObject("WScript.Shell")
-                ln = ws.CreateShortcut(lblOutFolder & "\" & shortcut_name & ".lnk")
-                Dim strIcon As String = ""
+                ln = ws.CreateShortcut(strInstallFolder & "\" & shortcut_name & ".lnk")
+                Dim strBrowser As String = ""
                 If UCase(strUseFireFox) = "YES" Then
-                    strIcon = strProfileIni & "\Firefox.exe"
+                    strBrowser = strFireFoxFolder & "\Firefox.exe"
                 Else
-                    strIcon = "C:\Program Files\Internet Explorer\iexplore.exe"
+                    strBrowser = "C:\Program Files\Internet Explorer\iexplore.exe"
                 End If
                 strUrl = strHttp
 
                 With ln
-                    .TargetPath = strIcon
+                    .TargetPath = strBrowser
                     .Arguments = strTarget
                     .WindowStyle = 1
                     .Hotkey = ""
                     .Description = ""
-                    .WorkingDirectory = lblOutFolder
+                    .WorkingDirectory = strInstallFolder
 
                     .IconLocation = iconDist
                     .Save()
@@ -562,7 +562,7 @@ Module Module1
         Dim key As Byte() = New Byte() {}
         Dim iv As Byte() = New Byte() {}
 
-        GenerateKeyFormPassword(cntPassword, myRijndael.KeySize, key, myRijndael.BlockSize, iv)
+        GenerateKeyFromPassword(cntPassword, myRijndael.KeySize, key, myRijndael.BlockSize, iv)
 
         myRijndael.Key = key
         myRijndael.IV = iv
@@ -575,7 +575,7 @@ Module Module1
         decryptor.Dispose()
         Return decryptedData
     End Function
-    Private Sub GenerateKeyFormPassword(password As String, keySize As Integer, _
+    Private Sub GenerateKeyFromPassword(password As String, keySize As Integer, _
         ByRef key As Byte(), blockSize As Integer, ByRef iv As Byte())
 
         Dim salt As Byte() = System.Text.Encoding.UTF8.GetBytes(cntSaltKey)
@@ -709,17 +709,17 @@ Module Module1
                             swConfig.WriteLine(strConfigRead)
                         Else
                             blnBeFirstConfigTime = False
-                            Dim strReadments As String = Left(strConfigRead, strConfigRead.Length - 3)
+                            Dim strConfigWrite As String = Left(strConfigRead, strConfigRead.Length - 3)
                             If UCase(strSsl) = "TRUE" Then
-                                strReadments = strReadments & " https://" & strServerName
+                                strConfigWrite = strConfigWrite & " https://" & strServerName
                             Else
-                                strReadments = strReadments & " http://" & strServerName
+                                strConfigWrite = strConfigWrite & " http://" & strServerName
                             End If
                             If strServerPort <> "" Then
-                                strReadments = strReadments & ":" & strServerPort
+                                strConfigWrite = strConfigWrite & ":" & strServerPort
                             End If
-                            strReadments = strReadments & "/*"");"
-                            swConfig.WriteLine(strReadments)
+                            strConfigWrite = strConfigWrite & "/*"");"
+                            swConfig.WriteLine(strConfigWrite)
                         End If
                     End While
                     If blnBeFirstConfigTime Then
