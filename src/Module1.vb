@@ -45,7 +45,7 @@ Module Module1
     Private strTrace As String = ""
     Private strInstallFolder As String = ""
     Sub Main(ByVal args As String())
-        Dim strOutFolder As Object = System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\..\.."
+        Dim strOutFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\..\.."
         Dim fi As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(strOutFolder)
         Dim strCommonDesktop As String = fi.FullName
         Dim osInfo As System.OperatingSystem = System.Environment.OSVersion
@@ -150,10 +150,6 @@ Module Module1
         strInstallFolder = My.Computer.FileSystem.SpecialDirectories.ProgramFiles & _
             "\selnovio\RD1"
 
-        Dim bytRD1VBA As Byte()
-        Dim strOrgName As String = ""
-        Dim strRet As String = ""
-        Dim file64 As Byte()
         Dim bytVBARootCert As Byte() = New Byte() {}
         Try
             Trace("Convert The VBA root certificate.")
@@ -224,12 +220,10 @@ Module Module1
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End Try
-        Dim strRet04 As String = ""
         Try
-            Dim paramFileName As String = strCertFile
             Trace("Install VBA root certificate.")
             Dim errFinc As String = " (Ph1)"
-            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(strCertFile)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.Root, _
@@ -241,7 +235,6 @@ Module Module1
             store.Close()
             store = Nothing
             cert = Nothing
-            paramFileName = Nothing
             Trace("Installed VBA root certificate.")
         Catch ex As Exception
             Trace("Detected an Exception in install VBA root certificate process")
@@ -275,11 +268,9 @@ Module Module1
             End
         End Try
 
-        strRet04 = ""
         Try
-            Dim paramFileName As String = strCertFile
             Dim errFinc As String = " (Ph1)"
-            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(strCertFile)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -292,7 +283,6 @@ Module Module1
             store.Close()
             store = Nothing
             cert = Nothing
-            paramFileName = Nothing
         Catch ex As Exception
             Dim errMsg As String = _
                 "RD1提供物ではありません。(7)" & vbCrLf & ex.Message
@@ -326,11 +316,9 @@ Module Module1
             End
         End Try
 
-        strRet04 = ""
         Try
-            Dim paramFileName As String = strCertFile
             Dim errFinc As String = " (Ph1)"
-            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(strCertFile)
             errFinc = " (Ph2)"
             Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                 System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -343,7 +331,6 @@ Module Module1
             store.Close()
             store = Nothing
             cert = Nothing
-            paramFileName = Nothing
         Catch ex As Exception
             Dim errMsg As String = _
                 "EXCELマクロ証明書が登録できませんでした。" & vbCrLf & ex.Message
@@ -388,11 +375,9 @@ Module Module1
                 End
             End Try
 
-            strRet04 = ""
             Try
-                Dim paramFileName As String = strSslCertFile
                 Dim errFinc As String = " (Ph1)"
-                Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(paramFileName)
+                Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(strSslCertFile)
                 errFinc = " (Ph2)"
                 Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                     System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, _
@@ -408,7 +393,6 @@ Module Module1
                 store.Close()
                 store = Nothing
                 cert = Nothing
-                paramFileName = Nothing
             Catch ex As Exception
                 Dim errMsg As String = "SSL証明書が登録できませんでした。" & vbCrLf & ex.Message
                 MessageBox.Show(errMsg, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -465,7 +449,6 @@ Module Module1
                 Trace("Copied OCX file.")
                 Try
                     Dim proc As Process = Process.Start("Regsvr32.exe", "/s """ & strInstallFolder & "\rd1Control.ocx""")
-                    Dim procId As Integer = proc.Id
                     proc.WaitForExit()
                     Dim procResult As Integer = -1
                     If proc.HasExited Then
@@ -500,7 +483,6 @@ Module Module1
         Dim shortcut_name As String = getIni("ICON")
         If shortcut_name <> "" Then
             Try
-                Dim strUrl As String = ""
                 Dim strHttp As String
                 If UCase(strSsl) = "TRUE" Then
                     strHttp = "https://"
@@ -530,7 +512,6 @@ Module Module1
                 Else
                     strBrowser = "C:\Program Files\Internet Explorer\iexplore.exe"
                 End If
-                strUrl = strHttp
 
                 With ln
                     .TargetPath = strBrowser
@@ -553,8 +534,7 @@ Module Module1
     End Sub
     Private Function getIni(ByVal key As String) As String
         Dim buf As String = Space(8192)
-        Dim fileName As String = strIniFile
-        GetPrivateProfileString(SectName, key, "", buf, buf.Length, fileName)
+        GetPrivateProfileString(SectName, key, "", buf, buf.Length, strIniFile)
         getIni = Left(buf, InStr(1, buf, Chr(0)) - 1)
     End Function
     Private Function DecryptString(data As String) As Byte()
@@ -699,7 +679,6 @@ Module Module1
                     Dim srConfig As StreamReader
                     Dim swConfig As StreamWriter
                     srConfig = New StreamReader(strConfigFile)
-                    Dim strTemp As String = My.Computer.FileSystem.SpecialDirectories.Temp
                     Dim strFileConfigTemp As String = System.IO.Path.GetTempFileName
                     swConfig = New StreamWriter(strFileConfigTemp, False)
                     Dim blnBeFirstConfigTime As Boolean = True
