@@ -78,10 +78,11 @@ Public MustInherit Class Machine
                     proc.Kill(True)
                     Assert.Fail("the program did not end")
                 End If
-                For Each id In Xdotool("search", "--name", "").Split(ChrW(10), StringSplitOptions.RemoveEmptyEntries)
+                ' A box that is still shown gets Return again: a key sent while it was still being set up is lost.
+                For Each id In Xdotool("search", "--onlyvisible", "--name", "").Split(ChrW(10), StringSplitOptions.RemoveEmptyEntries)
                     Dim title = Xdotool("getwindowname", id).TrimEnd(ChrW(10))
-                    If title <> "" AndAlso title <> "mono" AndAlso title <> "OK" AndAlso seen.Add(id) Then
-                        boxes.Add(title)
+                    If title <> "" AndAlso title <> "mono" AndAlso title <> "OK" Then
+                        If seen.Add(id) Then boxes.Add(title)
                         Xdotool("windowfocus", "--sync", id, "key", "Return")
                     End If
                 Next
